@@ -28,6 +28,9 @@ Public Module Demarrage
                     frmSelectionModeleContrat_ItemEvent(FormUID, pVal, BubbleEvent)
             End Select
         End If
+        For Each oDevis As frmDevis In frmDevis.colFormsDevis
+            oDevis.frmDevis_ItemEvent(FormUID, pVal, BubbleEvent)
+        Next
     End Sub
 
     Private Sub SBOapp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
@@ -39,6 +42,9 @@ Public Module Demarrage
                     EquipementClient_RefreshData(BusinessObjectInfo.FormUID)
             End Select
         End If
+        For Each oDevis As frmDevis In frmDevis.colFormsDevis
+            oDevis.frmDevis_FormDataEvent(BusinessObjectInfo, BubbleEvent)
+        Next
     End Sub
 
     Private Sub SBOapp_AppEvent(ByVal EventType As SAPbouiCOM.BoAppEventTypes)

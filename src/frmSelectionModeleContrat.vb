@@ -32,22 +32,22 @@ Module frmSelectionModeleContrat
         Dim oForm As SAPbouiCOM.Form = SBOapp.Forms.Add(FormType)
         oForm.Title = TitreEcrans
 
-        Dim oItem As SAPbouiCOM.Item = oForm.Items.Add("cbModele", SAPbouiCOM.BoFormItemTypes.it_COMBO_BOX)
-        oItem.Left = 10
-        oItem.Top = 10
-        oItem.Width = 250
-        oItem.Height = 14
-        Dim oCombo As SAPbouiCOM.ComboBox = DirectCast(oItem.Specific, SAPbouiCOM.ComboBox)
-        For Each sModele As String In IO.Directory.GetFiles(IO.Path.Combine(Dossier("DossierModeles"), TypeModele.ToString))
-            oCombo.ValidValues.Add(IO.Path.GetFileName(sModele), IO.Path.GetFileNameWithoutExtension(sModele))
-        Next
-
-        oItem = oForm.Items.Add("1", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
-        oItem.Left = 10
-        oItem.Top = 40
-        oItem.Width = 65
-        oItem.Height = 19
-        DirectCast(oItem.Specific, SAPbouiCOM.Button).Caption = "OK"
+        With oForm.Items.Add("cbModele", SAPbouiCOM.BoFormItemTypes.it_COMBO_BOX)
+            .Left = 10
+            .Top = 10
+            .Width = 250
+            .Height = 14
+            For Each sModele As String In IO.Directory.GetFiles(IO.Path.Combine(Dossier("DossierModeles"), TypeModele.ToString))
+                DirectCast(.Specific, SAPbouiCOM.ComboBox).ValidValues.Add(IO.Path.GetFileName(sModele), "")
+            Next
+        End With
+        With oForm.Items.Add("1", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+            .Left = 10
+            .Top = 40
+            .Width = 65
+            .Height = 19
+            DirectCast(.Specific, SAPbouiCOM.Button).Caption = "OK"
+        End With
     End Sub
 
     Public Sub frmSelectionModeleContrat_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)

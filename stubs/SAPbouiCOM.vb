@@ -219,7 +219,7 @@ Namespace SAPbouiCOM
             App.Fire(Me, BoEventTypes.et_FORM_CLOSE, "", Nothing, Sub() App.Forms.Remove(Me))
         End Sub
 
-        ' Button 1 in find mode loads the record whose key is typed.
+        ' Button 1 in find mode loads the record whose key is typed, in update mode saves it.
         Friend Sub Press()
             If Mode = BoFormMode.fm_FIND_MODE Then
                 Dim sWindow() As String = Forms.Windows(TypeEx)
@@ -227,6 +227,8 @@ Namespace SAPbouiCOM
                 Dim sKey As String = oFound.Columns(0).ColumnName
                 ObjectKey = "<" & sWindow(3) & "><" & sKey & ">" & oFound.Rows(0)(0).ToString & "</" & sKey & "></" & sWindow(3) & ">"
                 App.Fire(Me, BoEventTypes.et_FORM_DATA_LOAD, "", ObjectKey, Sub() Mode = BoFormMode.fm_OK_MODE)
+            ElseIf Mode = BoFormMode.fm_UPDATE_MODE Then
+                App.Fire(Me, BoEventTypes.et_FORM_DATA_UPDATE, "", ObjectKey, Sub() Mode = BoFormMode.fm_OK_MODE)
             End If
         End Sub
 
@@ -271,6 +273,7 @@ Namespace SAPbouiCOM
                 Specific.Selected = DirectCast(Specific, ComboBox).ValidValues.First(Function(v) v.Value = pValue)
             Else
                 Specific.Value = pValue
+                If Form.Mode = BoFormMode.fm_OK_MODE Then Form.Mode = BoFormMode.fm_UPDATE_MODE
             End If
         End Sub
     End Class
@@ -304,11 +307,11 @@ Namespace SAPbouiCOM
         Inherits List(Of ValidValue)
 
         Public Overloads Sub Add(ByVal Value As String, ByVal Description As String)
-            Add(New ValidValue With {.Value = Value, .Description = Description})
+            Add(New ValidValue With {.Value = Value})
         End Sub
     End Class
 
     Public Class ValidValue
-        Public Value, Description As String
+        Public Value As String
     End Class
 End Namespace
