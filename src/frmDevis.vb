@@ -110,7 +110,7 @@ Public Class frmDevis
     End Sub
 
     ''' <summary>
-    ''' Sets Updated only for a data update on this window and this DocEntry. Events from other
+    ''' Sets Updated only for a saved data update on this window and this DocEntry. Events from other
     ''' forms sharing the handler are ignored.
     ''' </summary>
     Public Sub frmDevis_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
@@ -119,7 +119,7 @@ Public Class frmDevis
             oProcessedXml.InnerXml = BusinessObjectInfo.ObjectKey
             If BusinessObjectInfo.FormTypeEx = "149" AndAlso BusinessObjectInfo.FormUID = FormUID Then
                 If oProcessedXml.SelectSingleNode("//DocumentParams//DocEntry").InnerText = DocEntry Then
-                    If BusinessObjectInfo.EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_UPDATE Then
+                    If BusinessObjectInfo.EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_UPDATE AndAlso BusinessObjectInfo.ActionSuccess Then
                         Updated = True
                     End If
                 End If

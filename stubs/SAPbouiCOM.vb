@@ -2,8 +2,8 @@
 ' acts from standard input, one line an action (README.md) run on the add-on's UI thread.
 Namespace SAPbouiCOM
     Public Enum BoEventTypes
-        et_CLICK = 6
-        et_FORM_LOAD = 16
+        et_CLICK
+        et_FORM_LOAD
         et_FORM_CLOSE
         et_FORM_DATA_LOAD
         et_FORM_DATA_UPDATE
@@ -57,7 +57,7 @@ Namespace SAPbouiCOM
 
     Public Class BusinessObjectInfo
         Public EventType As BoEventTypes
-        Public BeforeAction As Boolean
+        Public BeforeAction, ActionSuccess As Boolean
         Public FormTypeEx, FormUID, ObjectKey As String
     End Class
 
@@ -122,7 +122,7 @@ Namespace SAPbouiCOM
         Friend Sub Fire(ByVal pForm As Form, ByVal pType As BoEventTypes, ByVal pItemUID As String, ByVal pObjectKey As String, ByVal pAction As Action)
             Dim bBubble As Boolean = True
             For Each bBefore As Boolean In {True, False}
-                Dim oEvent As New ItemEvent With {.EventType = pType, .BeforeAction = bBefore, .FormTypeEx = pForm.TypeEx,
+                Dim oEvent As New ItemEvent With {.EventType = pType, .BeforeAction = bBefore, .ActionSuccess = Not bBefore, .FormTypeEx = pForm.TypeEx,
                     .FormUID = pForm.UniqueID, .ObjectKey = pObjectKey, .ItemUID = pItemUID}
                 If pObjectKey Is Nothing Then
                     RaiseEvent ItemEvent(pForm.UniqueID, oEvent, bBubble)

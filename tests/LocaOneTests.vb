@@ -11,7 +11,7 @@ Public Class LocaOneTests
         Console.SetOut(oOutput)
         Try
             Demarrage.Demarrer("Data Source=" & IO.Path.GetTempFileName())
-            Dim oRecordset As SAPbobsCOM.Recordset = IXVINOR_SBOClass.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            Dim oRecordset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             oRecordset.DoQuery(IO.File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory & "/../../../../stubs/company.sql") &
                 "INSERT INTO OCRD VALUES ('C1', '', '" & IO.Path.GetTempFileName() & "'), ('C2', '', ''), ('O''NEIL', '', ''); INSERT INTO OQUT (DocEntry, DocNum) VALUES (1, 101), (2, 102);")
             mAvant()
@@ -65,13 +65,14 @@ Public Class LocaOneTests
                      frmDevis.OpenDevisUpdate("101", "Loc A")
                      frmDevis.OpenDevisUpdateByDocEntry("2", "Loc B")
                      frmDevis.OpenDevisUpdate("abc")
+                     AddHandler SBOapp.FormDataEvent, Sub(ByRef o, ByRef b) b = SBOforms.ActiveForm.Items.Item("16").Specific.Value > ""
                  End Sub
-        Dim sLines() As String = Client("print", "close", "type 16 x", "click 1", "close", "print", "close", "print", "type 16 x", "click 1", "close", "print")
+        Dim sLines() As String = Client("print", "close", "type 16 x", "click 1", "close", "print", "close", "print", "type 16", "click 1", "close", "type 16 x", "click 1", "close", "print")
         Assert.StartsWith("[Status smt_Error] LocaOne : OpenDevisUpdate :", sLines(0))
         Assert.Equal({"F_2 149 ""Devis Modèle Loc B"" fm_OK_MODE", "F_1 149 ""Devis Modèle Loc A"" fm_OK_MODE", "F_1 149 ""Devis Modèle Loc A"" fm_OK_MODE"},
                      sLines.Where(Function(l) l.StartsWith("F_")))
         Assert.Equal({"8 120 30 150 14 102", "8 120 30 150 14 101", "8 120 30 150 14 101"}, sLines.Where(Function(l) l.StartsWith("8 ")))
-        Assert.Equal(2, sLines.Count(Function(l) l = "[Message] Vous devez modifier le devis avant de fermer la fenêtre"))
+        Assert.Equal(3, sLines.Count(Function(l) l = "[Message] Vous devez modifier le devis avant de fermer la fenêtre"))
         Assert.Equal("Error: Sequence contains no elements", sLines.Last())
         Dim dFin As Date = Now.AddSeconds(12)
         Do While frmDevis.colFormsDevis.Count > 0 AndAlso Now < dFin
@@ -85,7 +86,7 @@ Public Class LocaOneTests
         Client()
         frmDevis.CloseDevis("101")
         frmDevis.CloseDevis("101")
-        Dim oRecordset As SAPbobsCOM.Recordset = IXVINOR_SBOClass.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Dim oRecordset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         oRecordset.DoQuery("SELECT group_concat(DocStatus) FROM OQUT")
         Assert.Equal("C,O", oRecordset.Fields.Item(0).Value)
     End Sub
