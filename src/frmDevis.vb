@@ -24,7 +24,7 @@ Public Class frmDevis
             'On ouvre le devis créé
             If Not docEntryRS.EoF Then
                 ' If no quote matches, nothing is added, but the timer below is still started.
-                colFormsDevis.Add(New frmDevis(docEntryRS.Fields.Item("DocEntry").Value, titre), Nothing, Nothing, Nothing)
+                colFormsDevis.Add(New frmDevis(docEntryRS.Fields.Item("DocEntry").Value, titre))
             End If
 
             ' One shared timer serves every window, so a running timer already covers the window
@@ -42,7 +42,7 @@ Public Class frmDevis
 
     Public Shared Sub OpenDevisUpdateByDocEntry(ByVal DocEntry As String, Optional ByVal titre As String = "")
         Try
-            colFormsDevis.Add(New frmDevis(DocEntry, titre), Nothing, Nothing, Nothing)
+            colFormsDevis.Add(New frmDevis(DocEntry, titre))
             If timer.Enabled Then
                 Exit Sub 'Débordement du timer si appel concurrent ?
             End If
