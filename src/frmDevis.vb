@@ -151,7 +151,7 @@ Public Class frmDevis
         Try
             ' A new collection is filled rather than removing items while For Each walks
             ' colFormsDevis.
-            Dim _Collection As New Collection
+            Dim colFormsRestants As New Collection
 
             ' The timer is stopped first so that an exception below leaves it off, as the message
             ' says.
@@ -159,11 +159,11 @@ Public Class frmDevis
 
             For Each item As frmDevis In colFormsDevis
                 If item.Updated = False Then
-                    _Collection.Add(item)
+                    colFormsRestants.Add(item)
                 End If
             Next
 
-            colFormsDevis = _Collection
+            colFormsDevis = colFormsRestants
 
             If colFormsDevis.Count > 0 Then timer.Enabled = True
 
