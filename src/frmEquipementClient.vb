@@ -58,9 +58,8 @@ Module frmEquipementClient
             ' Clears parameters left by an earlier call before setting those for this customer.
             frmSelectionModeleContrat.ResetParam()
 
-            Dim txtCode As SAPbouiCOM.EditText = Nothing
             ' The code is read from the active form rather than from pFormUID.
-            txtCode = DirectCast(SBOforms.ActiveForm.Items.Item("48").Specific, SAPbouiCOM.EditText)
+            Dim txtCode As SAPbouiCOM.EditText = DirectCast(SBOforms.ActiveForm.Items.Item("48").Specific, SAPbouiCOM.EditText)
             ' With an empty customer code, only the message is shown and no template window opens.
             If txtCode.Value.ToString = "" Then
                 SBOapp.MessageBox("Vous devez renseigner le champ ""Code Client"" avant de pouvoir générer un contrat cadre.")
